@@ -37,8 +37,8 @@ Public Class global_quickvalidation
 	End Sub
 
 	Private Shared Sub DoResponseError(exceptions As List(Of QueryString.qsException))
-		Dim docXml As Xml.XmlDocument = XmlInitXmlDoc("Cloud_Provisioning")
-		Dim xmlParamsNode As Xml.XmlNode = XmlAppendNode(docXml, docXml.ChildNodes(1), "Exceptions")
+		Dim docXml As System.Xml.XmlDocument = XmlInitXmlDoc("Cloud_Provisioning")
+		Dim xmlParamsNode As System.Xml.XmlNode = XmlAppendNode(docXml, docXml.ChildNodes(1), "Exceptions")
 
 		For Each ex As QueryString.qsException In exceptions
 			Dim att = New List(Of XmlNodeAttribute)
@@ -50,8 +50,8 @@ Public Class global_quickvalidation
 		XmlResponseToPage(docXml)
 	End Sub
 	Private Shared Sub DoResponseXML(QS As QueryString)
-		Dim docXml As Xml.XmlDocument = XmlInitXmlDoc("Cloud_Provisioning")
-		Dim xmlParams As Xml.XmlNode = XmlAppendNode(docXml, docXml.ChildNodes(1), "Params")
+		Dim docXml As System.Xml.XmlDocument = XmlInitXmlDoc("Cloud_Provisioning")
+		Dim xmlParams As System.Xml.XmlNode = XmlAppendNode(docXml, docXml.ChildNodes(1), "Params")
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("SchemeGUID", QS.SchemeGUID))
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("Scheme.Description", QS.Profile.Scheme.Description))
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("SchemeGUID", QS.LicenseKey))

@@ -1,0 +1,35 @@
+CREATE TABLE IF NOT EXISTS ShopLicenses (
+  GUID VARCHAR(64) PRIMARY KEY,
+  LicenseKey VARCHAR(64) NOT NULL,
+  ShopCustomerGUID VARCHAR(64),
+  InternCustomerGUID VARCHAR(64),
+  ShopInvoiceGUID VARCHAR(64),
+  ArticleGUID VARCHAR(64),
+  CustomerNumber INT,
+  InvoiceNumber VARCHAR(64),
+  isActive BOOLEAN,
+  BrandIndex INT,
+  SchemeGUID VARCHAR(64),
+  LicenseDate DATETIME,
+  ValidUntil DATETIME,
+  Quantity INT,
+  Firstname VARCHAR(255),
+  Lastname VARCHAR(255),
+  Company VARCHAR(255)
+);
+CREATE TABLE IF NOT EXISTS LicenseCodesPhones (
+  GUID VARCHAR(64) PRIMARY KEY,
+  LicenseKey VARCHAR(64) NOT NULL,
+  PhoneId VARCHAR(255)
+);
+CREATE TABLE IF NOT EXISTS ProfileSchemes (
+  GUID VARCHAR(64) PRIMARY KEY,
+  Description VARCHAR(255),
+  active BOOLEAN,
+  validUntil DATETIME NOT NULL DEFAULT '1899-12-30'
+);
+CREATE TABLE IF NOT EXISTS ProfileParams (
+  SchemeGUID VARCHAR(64) NOT NULL,
+  Name VARCHAR(255) NOT NULL,
+  Value VARCHAR(255)
+);
