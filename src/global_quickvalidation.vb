@@ -54,7 +54,7 @@ Public Class global_quickvalidation
 		Dim xmlParams As System.Xml.XmlNode = XmlAppendNode(docXml, docXml.ChildNodes(1), "Params")
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("SchemeGUID", QS.SchemeGUID))
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("Scheme.Description", QS.Profile.Scheme.Description))
-		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("SchemeGUID", QS.LicenseKey))
+		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("LicenseKey", QS.LicenseKey))
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("CustomerNumber", QS.CustomerNumber))
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("LICID", QS.LICID))
 		XmlAppendNode(docXml, xmlParams, "Param", GetParamsAttributes("PreviousLicID", QS.PreviousLicID))
