@@ -21,4 +21,4 @@ server {
 }
 CONF
 nginx -s reload 2>/dev/null || nginx
-until curl -sf -o /dev/null http://127.0.0.1:8080/global/quickvalidation.aspx; do sleep 1; done
+curl -sf -o /dev/null --retry 60 --retry-all-errors --retry-delay 1 http://127.0.0.1:8080/global/quickvalidation.aspx
