@@ -6,9 +6,9 @@ Imports HelpersObnorelPublic.XML
 Imports HelpersObnorelPublic.XML.XmlBuilder
 
 Public Class global_quickvalidation
-	Shared pXlic As Lic
-	Shared resp As System.Web.HttpResponse
-	Shared requ As System.Web.HttpRequest
+	<ThreadStatic> Shared pXlic As Lic
+	<ThreadStatic> Shared resp As System.Web.HttpResponse
+	<ThreadStatic> Shared requ As System.Web.HttpRequest
 
 	Shared Sub ResponsePage()
 		requ = [Current].Request

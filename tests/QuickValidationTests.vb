@@ -32,14 +32,15 @@ Public Class QuickValidationTests
     <Fact>
     Public Sub AnswersEachPhonesDecryptedParams()
         Dim scheme = NewScheme(True, #12/30/1899#, "pepper")
-        For Each phone In {New String() {"s1", "PHONE-1", "LIC-1", "PREV-1", "4711", "3", "120", "1", "True"},
-                           New String() {"s2", "PHONE-2", "LIC-2", "", "4812", "7", "0", "no", "False"}}
+        ' Phones asking at once each get their own params.
+        Enumerable.Repeat({New String() {"s1", "PHONE-1", "LIC-1", "PREV-1", "4711", "3", "120", "1", "True"},
+                           New String() {"s2", "PHONE-2", "LIC-2", "", "4812", "7", "0", "no", "False"}}, 20).SelectMany(Function(pair) pair).AsParallel.WithDegreeOfParallelism(4).ForAll(Sub(phone)
             Dim str = PhoneString(phone(0), "pepper", String.Format("aid={1};licid={2};prevlicid={3};customernumber={4};tagstr={0};brandid={5};buildnumber={6};isdemo={7}", scheme, phone(1), phone(2), phone(3), phone(4), phone(5), phone(6), phone(7)))
             Dim answer = Xml.Linq.XDocument.Parse(GetPage($"quickvalidation.aspx?sch={scheme}&sessionid={phone(0)}&str={str}"))
             Dim values = answer.Root.Element("Params").Elements("Param").ToDictionary(Function(p) p.Attribute("name").Value, Function(p) p.Attribute("value").Value)
             Assert.Equal({scheme, "Scheme " & scheme, phone(1), phone(4), phone(2), phone(3), phone(5), phone(6), phone(8), "False"},
                          {"SchemeGUID", "Scheme.Description", "LicenseKey", "CustomerNumber", "LICID", "PreviousLicID", "BrandID", "BuildNumber", "IsDemo", "SkipLicenseDateCheck"}.Select(Function(name) values(name)))
-        Next
+        End Sub)
     End Sub
 
     <Fact>
