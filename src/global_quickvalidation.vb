@@ -183,7 +183,7 @@ Public Class global_quickvalidation
 					Exit Sub
 				End If
 
-				SaltKey_HashLength13 = Crypt.MD5.MD5Hash(sessionID, Crypt.MD5.MD5Format.NoSeparators).Substring(0, 16)
+				SaltKey_HashLength13 = Crypt.MD5.MD5Hash(SaltKey, Crypt.MD5.MD5Format.NoSeparators).Substring(0, 16)
 				FinalMd5Hash = Crypt.MD5.MD5Hash(SaltKey_HashLength13 & SaltParam.Value, Crypt.MD5.MD5Format.NoSeparators)
 
 				AES = New Crypt.AES(FinalMd5Hash, SaltKey_HashLength13, HelpersObnorelPublic.Crypt.AES.AESKeySize.k256, Security.Cryptography.CipherMode.CBC, Text.Encoding.ASCII)
