@@ -63,8 +63,8 @@ Public Class Response
                 Dim licenses As List(Of AutoprovSharedLibs.Structures.LicenseCode) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(dt)
 
                 Dim licensekeys As New ArrayList(licenses.Select(Function(x) x.LicenseKey).ToArray)
-                Dim whereli2 As String = String.Format("LicenseKey IN ({0})",
-                                                        HelpersObnorelPublic.Common.ArrayToString(licensekeys, ",", "'", "'"))
+                Dim whereli2 As String = If(licensekeys.Count = 0, "FALSE", String.Format("LicenseKey IN ({0})",
+                                                        HelpersObnorelPublic.Common.ArrayToString(licensekeys, ",", "'", "'")))
                 Dim dtPhones = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicenseCodesPhones),
                                                  whereli2, "")
                 Dim phones As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(dtPhones)

@@ -118,7 +118,7 @@ Public Class global_quickvalidation
 			license_key_not_defined_in_encrypted_data = 3481
 			phone_id_not_defined_in_encrypted_data = 3483
 			scheme_guid_in_qs_does_not_match_with_encrypted_data = 3581
-			brand_id_in_qs_does_not_match_with_encrypted_data = 3581
+			brand_id_in_qs_does_not_match_with_encrypted_data = 3583
 		End Enum
 
 		Sub New()
