@@ -6,7 +6,7 @@ dotnet build src/App.vbproj
 service mariadb start
 mysql -e "CREATE DATABASE IF NOT EXISTS autoprov; CREATE USER IF NOT EXISTS autoprov@'127.0.0.1' IDENTIFIED BY 'autoprov'; GRANT ALL ON autoprov.* TO autoprov@'127.0.0.1'"
 mysql autoprov < src/App_Data/schema.sql
-pkill -f fastcgi-mono-server4 || true
+while pkill -f fastcgi-mono-server4; do sleep 1; done
 nohup fastcgi-mono-server4 /applications=/:$PWD/src/ /socket=tcp:127.0.0.1:9000 > /tmp/fastcgi.log 2>&1 &
 cat > /etc/nginx/conf.d/autoprov.conf <<CONF
 server {
