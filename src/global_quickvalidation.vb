@@ -11,8 +11,8 @@ Public Class global_quickvalidation
 	<ThreadStatic> Shared requ As System.Web.HttpRequest
 
 	Shared Sub ResponsePage()
-		requ = [Current].Request
-		resp = [Current].Response
+		requ = Current.Request
+		resp = Current.Response
 		resp.Headers.Add("melvarex_provisioning", "valid")
 
 		If String.IsNullOrEmpty(requ.Url.Query) Then
@@ -23,7 +23,7 @@ Public Class global_quickvalidation
 			Exit Sub
 		End If
 
-		With [Current].Application
+		With Current.Application
 			pXlic = .Item("AppVarName_License")
 		End With
 
@@ -125,7 +125,7 @@ Public Class global_quickvalidation
 			Dim AES As Crypt.AES
 
 			Dim DecryptStr As String
-			Dim SaltKey_HashLength13 As String
+			Dim SaltKey_HashLength16 As String
 			Dim FinalMd5Hash As String
 			Dim SaltParam As HelpersAutoprov.PhoneParams.AprParam
 			Dim decStr As String
@@ -183,10 +183,10 @@ Public Class global_quickvalidation
 					Exit Sub
 				End If
 
-				SaltKey_HashLength13 = Crypt.MD5.MD5Hash(SaltKey, Crypt.MD5.MD5Format.NoSeparators).Substring(0, 16)
-				FinalMd5Hash = Crypt.MD5.MD5Hash(SaltKey_HashLength13 & SaltParam.Value, Crypt.MD5.MD5Format.NoSeparators)
+				SaltKey_HashLength16 = Crypt.MD5.MD5Hash(SaltKey, Crypt.MD5.MD5Format.NoSeparators).Substring(0, 16)
+				FinalMd5Hash = Crypt.MD5.MD5Hash(SaltKey_HashLength16 & SaltParam.Value, Crypt.MD5.MD5Format.NoSeparators)
 
-				AES = New Crypt.AES(FinalMd5Hash, SaltKey_HashLength13, HelpersObnorelPublic.Crypt.AES.AESKeySize.k256, Security.Cryptography.CipherMode.CBC, Text.Encoding.ASCII)
+				AES = New Crypt.AES(FinalMd5Hash, SaltKey_HashLength16, HelpersObnorelPublic.Crypt.AES.AESKeySize.k256, Security.Cryptography.CipherMode.CBC, Text.Encoding.ASCII)
 
 				DecryptStr = AES.DecryptData(encStr)
 
