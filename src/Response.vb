@@ -54,19 +54,19 @@ Public Class Response
 
             If resobj.Exception Is Nothing Then
                 Dim tn = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ShopLicenses)
-                Dim whereli1 As String = "LENGTH(ShopInvoiceGUID)>0"
+                Dim whereLicenses As String = "LENGTH(ShopInvoiceGUID)>0"
                 If Not importAll Then
-                    whereli1 &= " AND " + _
+                    whereLicenses &= " AND " + _
                         "LENGTH(ShopInvoiceGUID)>0 AND CustomerNumber IN (4060000, 4330871, 4163872, 4162784, 4339609, 4162217)"
                 End If
-                Dim dt = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tn, "*", "LicenseDate", HelpersObnorelPublic.SQL2.OrderBY.DESC, whereli1, limit)
+                Dim dt = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tn, "*", "LicenseDate", HelpersObnorelPublic.SQL2.OrderBY.DESC, whereLicenses, limit)
                 Dim licenses As List(Of AutoprovSharedLibs.Structures.LicenseCode) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(dt)
 
                 Dim licensekeys As New ArrayList(licenses.Select(Function(x) x.LicenseKey).ToArray)
-                Dim whereli2 As String = If(licensekeys.Count = 0, "FALSE", String.Format("LicenseKey IN ({0})",
+                Dim wherePhones As String = If(licensekeys.Count = 0, "FALSE", String.Format("LicenseKey IN ({0})",
                                                         HelpersObnorelPublic.Common.ArrayToString(licensekeys, ",", "'", "'")))
                 Dim dtPhones = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicenseCodesPhones),
-                                                 whereli2, "")
+                                                 wherePhones, "")
                 Dim phones As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(dtPhones)
 
                 For Each license In licenses
@@ -76,14 +76,13 @@ Public Class Response
                 resobj.LicenseCodes = licenses
             End If
 
-            Dim data1 As Byte() = HelpersObnorelPublic.Data.SerializeObject(resobj, True, key)
-            HelpersObnorelPublic.HTTP.ResponseBYTE(data1, "data.bin", HelpersObnorelPublic.HTTP.ResponseType.Download, Nothing)
+            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(resobj, True, key)
+            HelpersObnorelPublic.HTTP.ResponseBYTE(responseData, "data.bin", HelpersObnorelPublic.HTTP.ResponseType.Download, Nothing)
         End Sub
 
     End Class
 
     Public Shared Sub ResponseCustomerLicenseKeys()
-        Dim req = Current.Request
         Dim SessionID As String = "YOUR_SHARED_SESSION_KEY"
         Dim requestData() As Byte = HelpersObnorelPublic.InOut.StreamToByteArray(Current.Request.InputStream, Current.Request.ContentLength)
         If requestData IsNot Nothing AndAlso requestData.Length > 0 Then
